@@ -111,7 +111,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
                 RequestDocumentTypeID = CInt(Request.QueryString("RequestDocumentTypeID"))
             End If
             If IsNumeric(Request.QueryString("TranferDocumentTypeID")) Then
-                RequestDocumentTypeID = CInt(Request.QueryString("TranferDocumentTypeID"))
+                TranferDocumentTypeID = CInt(Request.QueryString("TranferDocumentTypeID"))
             End If
             If IsNumeric(Request.QueryString("DocumentShopID")) Then
                 documentShopID = CInt(Request.QueryString("DocumentShopID"))
@@ -317,6 +317,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
                         intQtyCets = CDec(strMQtyCets)
                     End If
 
+                    LoadNewDocument(intDocShopID, intDocID, 0, 0, strText)
                     UpdateMaterialInDocDetial(intDocID, intDocShopID, txtMQtyCets, strArr(2), intQtyCets, strArr(3), "", "")
 
 
@@ -884,7 +885,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
         decForecast = Convert.ToDecimal(0)
 
         sqlCmd = ""
-        tmpCurrentStockTable = CLRUtility.Utilitys.GenerateGUID().Replace("-", "")
+        tmpCurrentStockTable = "tmp" & CLRUtility.Utilitys.GenerateGUID().Replace("-", "")
         sqlCmd = "select * from documentaverage " & _
                  "where documenttypeid=" & documentTypeID & _
                       " and documentmonth=" & mDate.Month & _
