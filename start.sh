@@ -6,9 +6,9 @@ ROOT="$(cd "$(dirname "$0")" && pwd)"
 RUN="$ROOT/.run"
 WEB_PORT=8080 DB_PORT=3307 FCGI_PORT=9000
 
-if ! command -v fastcgi-mono-server4 >/dev/null || ! command -v mariadbd >/dev/null || ! command -v nginx >/dev/null; then
+if ! command -v curl >/dev/null || ! command -v fastcgi-mono-server4 >/dev/null || ! command -v mariadbd >/dev/null || ! command -v nginx >/dev/null; then
   apt-get update -qq
-  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-devel mono-fastcgi-server4 nginx-light mariadb-server >/dev/null
+  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq curl mono-devel mono-fastcgi-server4 nginx-light mariadb-server >/dev/null
 fi
 dotnet build "$ROOT/src/App.vbproj" -nologo -v q
 

@@ -427,6 +427,8 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
 
             ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10007, 5, -1, langID, langText)
             lblMsgRecvUpTo.Text = ClsWebInventory.InventoryUtil.GetLangText(ListLangData, 5, "ระบบไม่อนุญาตให้รับสินค้าเกิน") & " " & docTypeProperty.CanReceiveAmountUpToPercent & " %"
+            'the report's headers read form 10009's texts
+            ListLangData = pRoMiSeLanguage.pRoMiSeLanguage.ListLangInfo(10009, 3, -1, langID, langText)
 
         Catch ex As Exception
             Dim msg As String = ex.ToString

@@ -103,8 +103,8 @@ Public Class PageClient
         Next
     End Sub
 
-    Public Shared Function Amount(ByVal database As String, ByVal documentID As Integer, ByVal shopID As Integer, ByVal materialID As Integer) As Object
-        Return Value(database, "SELECT productamount FROM docdetail WHERE documentid=@p0 AND shopid=@p1 AND materialid=@p2", documentID, shopID, materialID)
+    Public Shared Function Amount(ByVal database As String, ByVal documentID As Integer, ByVal shopID As Integer, ByVal materialID As Integer) As Decimal
+        Return CDec(Value(database, "SELECT productamount FROM docdetail WHERE documentid=@p0 AND shopid=@p1 AND materialid=@p2", documentID, shopID, materialID))
     End Function
 
 End Class

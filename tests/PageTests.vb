@@ -61,7 +61,7 @@ Public Class PageTests
         Dim response As Net.Http.HttpResponseMessage = GetPage("Action=5&documentTypeID=1&documentShopID=1&InvenID=" & shop & "&documentID=" & template)
         Assert.Contains("Action=2&DocumentID=1&DocumentShopID=" & shop & "&", response.Headers.Location.ToString())
         Assert.Equal(vendor, Value(LocalDB, "SELECT vendorid FROM document WHERE documentid=1 AND shopid=@p0", shop))
-        Assert.Equal(15.5D, Value(LocalDB, "SELECT priceperunit FROM docdetail WHERE documentid=1 AND shopid=@p0", shop))
+        Assert.Equal(15.5D, CDec(Value(LocalDB, "SELECT priceperunit FROM docdetail WHERE documentid=1 AND shopid=@p0", shop)))
     End Sub
 
     <Fact>
@@ -79,10 +79,10 @@ Public Class PageTests
             {"txt_p_1", "3"}, {"txt_disc_1", "1.5"}, {"ddlDisc_1", "1"}, {"ddlVAT_1", "0"}}
         Post(PageUrl("Action=99&DocumentID=1&DocumentShopID=" & shop & "&documentTypeID=1&TemplateID=" & template & "&TemplateShopID=1&InvenID=" & shop), fields)
 
-        Dim lines As DataTable = Execute(LocalDB, "SELECT productamount, priceperunit, discountamount, discountpercent, vattype FROM docdetail " & _
-                                                  "WHERE documentid=1 AND shopid=@p0 ORDER BY docdetailid", shop)
-        Assert.Equal({7D, 20D, 0D, 10D, 2}, lines.Rows(0).ItemArray)
-        Assert.Equal({0D, 3D, 1.5D, 0D, 0}, lines.Rows(1).ItemArray)
+        Dim lines As DataTable = Execute(LocalDB, "SELECT CONCAT_WS(' ', productamount * 1e0, priceperunit * 1e0, discountamount * 1e0, discountpercent * 1e0, vattype) " & _
+                                                  "FROM docdetail WHERE documentid=1 AND shopid=@p0 ORDER BY docdetailid", shop)
+        Assert.Equal("7 20 0 10 2", lines.Rows(0)(0))
+        Assert.Equal("0 3 1.5 0 0", lines.Rows(1)(0))
         Assert.Equal({vendor, 4, 1, 2, 30}, Execute(LocalDB, "SELECT vendorid, vendorgroupid, vendorshopid, termofpayment, creditday FROM document " & _
                                                              "WHERE documentid=1 AND shopid=@p0", shop).Rows(0).ItemArray)
     End Sub
@@ -94,7 +94,7 @@ Public Class PageTests
 
         PostBack("Action=2&DocumentID=1&DocumentShopID=" & shop & "&documentTypeID=39&InvenID=" & shop, "btnDoload",
                  "txt_1_0", "0", "txt_1_1", "6", "chkRemoveZeroAmount", "on")
-        Assert.Null(Amount(LocalDB, 1, shop, first))
+        Assert.Null(Value(LocalDB, "SELECT docdetailid FROM docdetail WHERE documentid=1 AND shopid=@p0 AND materialid=@p1", shop, first))
         Assert.Equal(6D, Amount(LocalDB, 1, shop, second))
     End Sub
 
