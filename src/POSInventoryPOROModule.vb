@@ -154,9 +154,9 @@ Namespace POSInventoryPOROModule
                 resultText = "Document template " & templateID & " does not exist."
                 Return False
             End If
-            Dim dtDetail As DataTable = objDB.List("SELECT t.materialid, t.unitlargeid, t.amount, t.priceperunit, m.materialvattype " & _
+            Dim dtDetail As DataTable = objDB.List("SELECT t.materialid, t.unitlargeid, t.amount, t.priceperunit, m.materialvattype, IFNULL(u.unitlargeratio, 1) AS unitlargeratio " & _
                                                    "FROM documenttemplatedetail t INNER JOIN materials m ON m.materialid=t.materialid " & _
-                                                   "WHERE t.templateid=@p0 AND t.templateshopid=@p1 ORDER BY m.materialcode", objCnn, templateID, templateShopID)
+                                                   "LEFT JOIN unitlarge u ON u.unitlargeid=t.unitlargeid WHERE t.templateid=@p0 AND t.templateshopid=@p1 ORDER BY m.materialcode", objCnn, templateID, templateShopID)
             If dtDetail.Rows.Count = 0 Then
                 resultText = "Document template " & templateID & " has no material."
                 Return False
@@ -174,7 +174,7 @@ Namespace POSInventoryPOROModule
                 objDB.sqlExecute("INSERT INTO docdetail (documentid, shopid, materialid, unitlargeid, productamount, unitsmallamount, priceperunit, vattype) " & _
                                  "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)", objCnn, _
                                  newDocumentID, inventoryID, row("materialid"), row("unitlargeid"), row("amount"), _
-                                 CDec(row("amount")) * UnitRatio(CInt(row("unitlargeid"))), price, row("materialvattype"))
+                                 CDec(row("amount")) * CDec(row("unitlargeratio")), price, row("materialvattype"))
             Next
             Return LoadDocumentDetail(newDocumentID, inventoryID, False, 0, 0, oData, resultText)
         End Function
