@@ -369,7 +369,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
             End If
 
         Catch ex As Exception
-
+            msgResponse.Text = HttpUtility.HtmlEncode(ex.Message)
         End Try
 
     End Sub
@@ -1067,8 +1067,8 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
 
                         'Amount of purchase material in small unit
                         If decDiffUnitSmall > 0 Then
-                            decUnitLargeQty = decDiffUnitSmall / drCheck(0)("UnitSmallRatio") + 0.5
-                            decUnitLargeQty = Math.Round(decUnitLargeQty)
+                            decUnitLargeQty = decDiffUnitSmall / drCheck(0)("UnitSmallRatio")
+                            decUnitLargeQty = Math.Ceiling(decUnitLargeQty)
 
                         Else
                             decUnitLargeQty = 0
@@ -1276,6 +1276,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
     Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
 
         objCnn.Close()
+        objCnnHQ.Close()
     End Sub
 
     Protected Sub btnCancel_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCancel.ServerClick
@@ -1299,7 +1300,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
         If LoadNewDocument(intDocShopID, intDocID, 0, 0, strText) Then
             If Not CancelDocment(strText) Then
                 msgResponse.Text = strText
-                If Request.QueryString("requestFormID") = "PurchaseDocument_New" Then
+                If IsPOUseZenvovexForecastTable() Then
                     ShowReportByForecast()
                 Else
                     ShowReport(CInt(Request.QueryString("TemplateID")), _
@@ -1388,7 +1389,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
             If ItemCount > 0 Then
                 Dim ia As Integer = 0
                 Dim intDisVat As Integer
-                Do While ia <= ItemCount
+                Do While ia < ItemCount
                     intDisVat = 0
 
                     intMatID = CInt(Request.Form("hdf_m1_" & ia))
@@ -1409,7 +1410,11 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
                             decPrice = CDec(Request.Form("hdf_p_" & ia))
                             intVatType = CInt(Request.Form("hdf_v_" & ia))
                         Else
-                            decPrice = CDec(Request.Form("txt_p_" & ia))
+                            If IsNumeric(Request.Form("txt_p_" & ia)) Then
+                                decPrice = CDec(Request.Form("txt_p_" & ia))
+                            Else
+                                decPrice = 0
+                            End If
                             intVatType = CInt(Request.Form("ddlVAT_" & ia))
                         End If
 
@@ -1508,8 +1513,8 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
                     sMSVendor1 = CInt(dt.Rows(0)("vendorid"))
                     sMSVendorGRoup1 = CInt(dt.Rows(0)("vendorgroupid"))
                     sMSShop1 = CInt(dt.Rows(0)("shopid"))
-                    sCredit1 = CInt(dt.Rows(0)("VendorCreditDay"))
-                    sTerm1 = CInt(dt.Rows(0)("VendorTermOfPayment"))
+                    If Not IsDBNull(dt.Rows(0)("VendorCreditDay")) Then sCredit1 = CInt(dt.Rows(0)("VendorCreditDay"))
+                    If Not IsDBNull(dt.Rows(0)("VendorTermOfPayment")) Then sTerm1 = CInt(dt.Rows(0)("VendorTermOfPayment"))
                 End If
 
                 If LoadNewDocument(documentShopID, documentID, 0, 0, strText) Then
@@ -1522,7 +1527,8 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
                 End If
             End If
         Catch ex As Exception
-
+            msgResponse.Text = HttpUtility.HtmlEncode(ex.Message)
+            Exit Sub
         End Try
 
         Dim strScript1 As String = ""

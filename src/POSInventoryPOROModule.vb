@@ -190,7 +190,7 @@ Namespace POSInventoryPOROModule
             Return line.DiscountAmount
         End Function
 
-        'The line at index must hold the material: the page posts one index past the last line, and none for hidden lines.
+        'The line at index must hold the material: the page posts none for hidden lines.
         Private Shared Function IsLineOfMaterial(ByVal oData As Document_Data, ByVal index As Integer, ByVal materialID As Integer, ByRef resultText As String) As Boolean
             If index < 0 OrElse index >= oData.DocDetailList.Count OrElse oData.DocDetailList(index).MaterialID <> materialID Then
                 resultText = "Line " & index & " of the document is not material " & materialID & "."

@@ -85,6 +85,14 @@ Public Class PageTests
         Assert.Equal("0 3 1.5 0 0", lines.Rows(1)(0))
         Assert.Equal({vendor, 4, 1, 2, 30}, Execute(LocalDB, "SELECT vendorid, vendorgroupid, vendorshopid, termofpayment, creditday FROM document " & _
                                                              "WHERE documentid=1 AND shopid=@p0", shop).Rows(0).ItemArray)
+
+        'The button, with a cleared price, for a vendor that has no credit day or term.
+        Execute(LocalDB, "UPDATE vendors SET vendorcreditday=NULL, vendortermofpayment=NULL WHERE vendorid=@p0; UPDATE document SET vendorid=0 WHERE shopid=@p1", vendor, shop)
+        Dim saved As String = Html(PostBack("Action=2&DocumentID=1&DocumentShopID=" & shop & "&documentTypeID=1&TemplateID=" & template & "&TemplateShopID=1&InvenID=" & shop,
+                                            "btnDoload", "txt_1_0", "8", "txt_p_0", ""))
+        Assert.Contains("window.parent.opener", saved)
+        Assert.Equal("8 0", Value(LocalDB, "SELECT CONCAT_WS(' ', productamount * 1e0, priceperunit * 1e0) FROM docdetail WHERE documentid=1 AND shopid=@p0 AND materialid=@p1", shop, first))
+        Assert.Equal({vendor, 0, 0}, Execute(LocalDB, "SELECT vendorid, termofpayment, creditday FROM document WHERE documentid=1 AND shopid=@p0", shop).Rows(0).ItemArray)
     End Sub
 
     <Fact>
@@ -154,6 +162,13 @@ Public Class PageTests
              New Dictionary(Of String, String) From {{"hdfTotalrecord", "1"}, {"hdf_m1_0", material}, {"hdf_u1_0", material}, {"txt_1_0", "4"}})
         Assert.Equal(4D, Amount(HeadOfficeDB, 1, branch, material))
         Assert.Equal(0L, Value(LocalDB, "SELECT COUNT(*) FROM document WHERE shopid=@p0", branch))
+
+        Dim headOfficeConnections As String = "SELECT COUNT(*) FROM information_schema.processlist WHERE db='inventory_hq'"
+        Dim before As Long = CLng(Value(LocalDB, headOfficeConnections))
+        For i As Integer = 1 To 10
+            GetPage("Action=2&DocumentID=1&DocumentShopID=" & branch & "&documentTypeID=17&InvenID=" & branch)
+        Next
+        Assert.True(CLng(Value(LocalDB, headOfficeConnections)) <= before, "The page leaves connections to the head office open.")
     End Sub
 
     <Fact>
@@ -168,8 +183,10 @@ Public Class PageTests
             Assert.Contains("window.close();", hidden)
             Execute(LocalDB, "UPDATE documenttype SET requestonlinemode=0 WHERE documenttypeid=17")
             Assert.Contains("<td>Material " & material & "</td>", Html(GetPage(query)))
+            Execute(LocalDB, "UPDATE documenttype SET requestonlinemode=1 WHERE documenttypeid=17; DELETE FROM shop_data WHERE shopid=1")
+            Assert.Matches("<span id=""msgResponse"">[^<]+</span>", Html(GetPage(query)))
         Finally
-            Execute(LocalDB, "UPDATE shop_data SET ipaddress='127.0.0.1' WHERE shopid=1")
+            Execute(LocalDB, "REPLACE INTO shop_data VALUES (1, 'Head office', '127.0.0.1', 'inventory_hq')")
         End Try
     End Sub
 
