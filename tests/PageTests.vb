@@ -163,12 +163,12 @@ Public Class PageTests
         Assert.Equal(4D, Amount(HeadOfficeDB, 1, branch, material))
         Assert.Equal(0L, Value(LocalDB, "SELECT COUNT(*) FROM document WHERE shopid=@p0", branch))
 
-        Dim headOfficeConnections As String = "SELECT COUNT(*) FROM information_schema.processlist WHERE db='inventory_hq'"
-        Dim before As Long = CLng(Value(LocalDB, headOfficeConnections))
+        Dim headOfficeConnections As String = "SELECT COUNT(*) FROM information_schema.processlist WHERE db=@p0"
+        Dim before As Long = CLng(Value(LocalDB, headOfficeConnections, HeadOfficeDB))
         For i As Integer = 1 To 10
             GetPage("Action=2&DocumentID=1&DocumentShopID=" & branch & "&documentTypeID=17&InvenID=" & branch)
         Next
-        Assert.True(CLng(Value(LocalDB, headOfficeConnections)) <= before, "The page leaves connections to the head office open.")
+        Assert.True(CLng(Value(LocalDB, headOfficeConnections, HeadOfficeDB)) <= before, "The page leaves connections to the head office open.")
     End Sub
 
     <Fact>
