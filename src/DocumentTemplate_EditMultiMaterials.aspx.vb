@@ -461,7 +461,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
         Dim rowcount As Integer = 0
         Dim rowstart As Integer = 0
         Dim rowend As Integer = 0
-        Dim i2nt As Integer = 0
+        Dim intRowClass As Integer = 0
         Dim intCounter As Integer = 0
         Dim intCounter2 As Integer = 0
 
@@ -624,12 +624,12 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
 
             For i As Integer = startIndex To endIndex
 
-                If i2nt = 0 Then
+                If intRowClass = 0 Then
                     str2.Append("<tr class=""row1"" >")
-                    i2nt = 1
+                    intRowClass = 1
                 Else
                     str2.Append("<tr class=""row0"" >")
-                    i2nt = 0
+                    intRowClass = 0
                 End If
                 strSQL = "materialid=" & oData.DocDetailList(i).MaterialID
                 drCheck = dtHidematerial.Select(strSQL)
@@ -840,7 +840,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
         Dim rowcount As Integer = 0
         Dim rowstart As Integer = 0
         Dim rowend As Integer = 0
-        Dim i2nt As Integer = 0
+        Dim intRowClass As Integer = 0
         Dim intCounter As Integer = 0
         Dim intCounter2 As Integer = 0
 
@@ -1003,12 +1003,12 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
 
             For i As Integer = startIndex To endIndex
 
-                If i2nt = 0 Then
+                If intRowClass = 0 Then
                     str2.Append("<tr class=""row1"" >")
-                    i2nt = 1
+                    intRowClass = 1
                 Else
                     str2.Append("<tr class=""row0"" >")
-                    i2nt = 0
+                    intRowClass = 0
                 End If
 
                 str2.Append("<td style=""text-align:center;"">" & i + 1 & ".</td>")
