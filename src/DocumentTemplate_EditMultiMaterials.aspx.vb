@@ -909,9 +909,9 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
         Dim str2 As New System.Text.StringBuilder
 
         Dim materiallistname As String = ""
-        Dim intDocState2 As Integer = 0
+        Dim intDocState As Integer = 0
 
-        intDocState2 = ClsWebInventory.Documents.IsDocumentTemplateUsePriceColumn(objDB, objCnn, langID, documentTypeID)
+        intDocState = ClsWebInventory.Documents.IsDocumentTemplateUsePriceColumn(objDB, objCnn, langID, documentTypeID)
         '0=not show , 1 = show
 
         Try
@@ -1124,7 +1124,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
             intColspan = 0
         End If
 
-        If intDocState2 = 1 Then
+        If intDocState = 1 Then
             intColspan = intColspan + 11
         Else
             intColspan = intColspan + 9
