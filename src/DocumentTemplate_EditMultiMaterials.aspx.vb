@@ -523,7 +523,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
             Dim cstrlistid As String = ""
 
             For i As Integer = 0 To oData.DocDetailList.Count - 1
-                cstrlistid &= CStr(oData.DocDetailList(i).MaterialID) & ", "
+                cstrlistid &= oData.DocDetailList(i).MaterialID & ", "
             Next
 
             If cstrlistid <> "" Then
@@ -605,19 +605,19 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
         If oData.DocDetailList.Count > 0 Then
             rowcount = oData.DocDetailList.Count
             hdfTotalrecord.Value = oData.DocDetailList.Count
-            totalpage = CInt(Convert.ToDouble(String.Format("{0:N}", Math.Ceiling(rowcount / page_size))))
+            totalpage = CInt(Math.Ceiling(rowcount / page_size))
 
             If displayMode > totalpage Then
                 displayMode = totalpage
-                startIndex = (totalpage - 1) * Convert.ToInt32(page_size)
+                startIndex = (totalpage - 1) * page_size
             Else
-                startIndex = (displayMode - 1) * Convert.ToInt32(page_size)
+                startIndex = (displayMode - 1) * page_size
             End If
 
             If displayMode = totalpage Then
-                endIndex = (Convert.ToInt32(rowcount) - 1)
+                endIndex = (rowcount - 1)
             Else
-                endIndex = startIndex + (Convert.ToInt32(page_size) - 1)
+                endIndex = startIndex + (page_size - 1)
             End If
 
             Dim rowNumber As Integer = 1
@@ -651,8 +651,8 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
                     str2.Append("<td style=""text-align:center;"">" & Format(oData.DocDetailList(i).LastOrderDisplayAmount, formatObject.MaterialQtyFormat) & "</td>")
 
                     If docTypeProperty.IsUseCompareForm Then
-                        If docTypeProperty.CanReceiveAmountUpToPercent > Convert.ToDecimal(0) Then
-                            Dim decConvert As Decimal = (docCompareData.CompareWithMaterialList(i).OriginalDisplayAmount * (Convert.ToDecimal(100) + docTypeProperty.CanReceiveAmountUpToPercent)) / Convert.ToDecimal(100)
+                        If docTypeProperty.CanReceiveAmountUpToPercent > 0 Then
+                            Dim decConvert As Decimal = (docCompareData.CompareWithMaterialList(i).OriginalDisplayAmount * (100 + docTypeProperty.CanReceiveAmountUpToPercent)) / 100
                             materiallistname = "<input name=""hdf_RecvUpTo_" & i & """ type=""hidden"" id=""hdf_RecvUpTo_" & i & """ value=""" & Format(decConvert, formatObject.MaterialQtyFormat) & """>"
                         Else
                             materiallistname = ""
@@ -884,7 +884,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
 
         dtDummyCurrentStock = New DataTable
 
-        decForecast = Convert.ToDecimal(0)
+        decForecast = 0
 
         sqlCmd = ""
         tmpCurrentStockTable = "tmp" & CLRUtility.Utilitys.GenerateGUID().Replace("-", "")
@@ -977,19 +977,19 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
         If objList.Count > 0 Then
             rowcount = objList.Count
             hdfTotalrecord.Value = objList.Count
-            totalpage = CInt(Convert.ToDouble(String.Format("{0:N}", Math.Ceiling(rowcount / page_size))))
+            totalpage = CInt(Math.Ceiling(rowcount / page_size))
 
             If displayMode > totalpage Then
                 displayMode = totalpage
-                startIndex = (totalpage - 1) * Convert.ToInt32(page_size)
+                startIndex = (totalpage - 1) * page_size
             Else
-                startIndex = (displayMode - 1) * Convert.ToInt32(page_size)
+                startIndex = (displayMode - 1) * page_size
             End If
 
             If displayMode = totalpage Then
-                endIndex = (Convert.ToInt32(rowcount) - 1)
+                endIndex = (rowcount - 1)
             Else
-                endIndex = startIndex + (Convert.ToInt32(page_size) - 1)
+                endIndex = startIndex + (page_size - 1)
             End If
 
             Dim decStockQty As Decimal
@@ -1018,11 +1018,11 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
                 End If
                 str2.Append("<td>" & objList(i).MaterialName & "</td>")
 
-                decStockQty = Convert.ToDecimal(0)
-                decUnitsmallAmount = Convert.ToDecimal(0)
-                decUnitLargeAmount = Convert.ToDecimal(0)
-                decDiffUnitSmall = Convert.ToDecimal(0)
-                decUnitLargeQty = Convert.ToDecimal(0)
+                decStockQty = 0
+                decUnitsmallAmount = 0
+                decUnitLargeAmount = 0
+                decDiffUnitSmall = 0
+                decUnitLargeQty = 0
 
                 strUnitLargeName = ""
                 strUnitRelation = ""
@@ -1382,7 +1382,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
 
         If LoadNewDocument(documentShopID, documentID, 0, 0, strText) Then
             '//Checking valid amount if system not allow to receive amount up to percent.
-            If docTypeProperty.IsUseCompareForm And docTypeProperty.CanReceiveAmountUpToPercent > Convert.ToDecimal(0) Then
+            If docTypeProperty.IsUseCompareForm And docTypeProperty.CanReceiveAmountUpToPercent > 0 Then
                 If Not CheckValidUpdateAmountForCompareDocument() Then Exit Sub
             End If
 
@@ -1543,16 +1543,16 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
             If IsNumeric(Request.Form("txt_1_" & i)) Then
                 decAmount = CDec(Request.Form("txt_1_" & i))
             Else
-                decAmount = Convert.ToDecimal(0)
+                decAmount = 0
             End If
 
             If IsNumeric(Request.Form("hdf_RecvUpTo_" & i)) Then
                 decRecvUpTo = CDec(Request.Form("hdf_RecvUpTo_" & i))
             Else
-                decRecvUpTo = Convert.ToDecimal(0)
+                decRecvUpTo = 0
             End If
 
-            If decRecvUpTo > Convert.ToDecimal(0) And decAmount > decRecvUpTo Then
+            If decRecvUpTo > 0 And decAmount > decRecvUpTo Then
                 ClientScript.RegisterStartupScript(Me.GetType(), "alertRecv", "AlertForRecvAmountUpTo('txt_1_" & i & "');", True)
                 Return False
             End If
