@@ -345,7 +345,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
                             ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('" & HttpUtility.JavaScriptStringEncode(strText) & "');", True)
                         End If
                     End If
-                ElseIf Request.QueryString("Action") = 2 Then
+                ElseIf Request.QueryString("Action") = ActionForm.LoadNewDocument Then
                     LoadNewDocument(documentShopID, documentID, 0, 0, strText)
                     If IsPOUseZenvovexForecastTable() Then
                         ShowReportByForecast()
@@ -1285,7 +1285,7 @@ Partial Class Inventory_DocumentTemplate_EditMultiMaterials
         Dim intDocID As Integer = 0
         Dim intDocShopID As Integer = 0
 
-        If Request.QueryString("Action") Is Nothing Or Request.QueryString("Action") = 1 Then
+        If Request.QueryString("Action") Is Nothing Or Request.QueryString("Action") = ActionForm.LoadOldDocument Then
             intDocID = hdfDocumentID.Value
             intDocShopID = hdfDocumentShopID.Value
         Else
