@@ -13,7 +13,7 @@ Public Class PageTests
                               "(17, 'Transfer request', 0, 0, 0, 1), (39, 'Direct receipt', 1, 0, 0, 0)")
         Next
         Execute(LocalDB, "REPLACE INTO documenttemplatesetting VALUES (1, 1); REPLACE INTO programpropertyvalue VALUES (3, 1, 23, 0, 1), (3, 1, 24, 0, 1); " & _
-                         "REPLACE INTO shop_data VALUES (1, 'Head office', '127.0.0.1', 'inventory_hq')")
+                         "REPLACE INTO shop_data VALUES (1, 'Head office', '127.0.0.1', @p0)", HeadOfficeDB)
     End Sub
 
     <Fact>
@@ -177,17 +177,13 @@ Public Class PageTests
         AddDocument(HeadOfficeDB, 1, branch, 17, Today, 1, material, 1)
         Dim query As String = "Action=2&DocumentID=1&DocumentShopID=" & branch & "&documentTypeID=17&InvenID=" & branch
         Execute(LocalDB, "UPDATE shop_data SET ipaddress='nohost.invalid' WHERE shopid=1")
-        Try
-            Dim hidden As String = Html(GetPage(query))
-            Assert.DoesNotContain("id=""condition""", hidden)
-            Assert.Contains("window.close();", hidden)
-            Execute(LocalDB, "UPDATE documenttype SET requestonlinemode=0 WHERE documenttypeid=17")
-            Assert.Contains("<td>Material " & material & "</td>", Html(GetPage(query)))
-            Execute(LocalDB, "UPDATE documenttype SET requestonlinemode=1 WHERE documenttypeid=17; DELETE FROM shop_data WHERE shopid=1")
-            Assert.Matches("<span id=""msgResponse"">[^<]+</span>", Html(GetPage(query)))
-        Finally
-            Execute(LocalDB, "REPLACE INTO shop_data VALUES (1, 'Head office', '127.0.0.1', 'inventory_hq')")
-        End Try
+        Dim hidden As String = Html(GetPage(query))
+        Assert.DoesNotContain("id=""condition""", hidden)
+        Assert.Contains("window.close();", hidden)
+        Execute(LocalDB, "UPDATE documenttype SET requestonlinemode=0 WHERE documenttypeid=17")
+        Assert.Contains("<td>Material " & material & "</td>", Html(GetPage(query)))
+        Execute(LocalDB, "UPDATE documenttype SET requestonlinemode=1 WHERE documenttypeid=17; DELETE FROM shop_data WHERE shopid=1")
+        Assert.Matches("<span id=""msgResponse"">[^<]+</span>", Html(GetPage(query)))
     End Sub
 
     <Fact>
